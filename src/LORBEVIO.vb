@@ -70,8 +70,6 @@ Public Class LORBEVIO
 
         Try
 
-            Dim Watcher As New System.IO.FileSystemWatcher
-
             ''Init des Loggings
             Dim m_log As New bms.Logging(6, Common.Common.JobType.KONV)
 
@@ -154,6 +152,8 @@ Public Class LORBEVIO
     ''' </summary>
     Private WithEvents tmrQueuePolling As New System.Timers.Timer(2000)
     Private myStopper As ErrorStopper
+    ' Held by the service so that the watcher stays alive after OnStart returns.
+    Private Watcher As New System.IO.FileSystemWatcher
 
 #Region " Create Timer "
 
