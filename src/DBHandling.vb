@@ -809,8 +809,8 @@ myVip_insert:
                         Zeile.Item("SAWBG00") = ""
                         Zeile.Item("NRBEE00") = 0
                         Zeile.Item("SAINT00") = ""
-                        Zeile.Item("BKPARSQ") = "" & Left(_rs._ResultContent._partnerNat._kurzname, 255)
-                        Zeile.Item("CDPARSQ") = "" & Left(UCase(_rs._ResultContent._partnerNat._kurzname), 255)
+                        Zeile.Item("BKPARSQ") = "" & Left(_rs._ResultContent._partnerJur._kurzname, 255)
+                        Zeile.Item("CDPARSQ") = "" & Left(UCase(_rs._ResultContent._partnerJur._kurzname), 255)
                         Zeile.Item("SAKTRNA") = 5
                         Zeile.Item("CDMUTER") = Params.CDMuter
                         Zeile.Item("TSMUT00") = hlp_MutDatum("2")
