@@ -101,6 +101,7 @@ Public Class ProgramFixture
     End Function
 
     Public Function JournalSince(ByVal mark As Long) As String
+        If Not File.Exists(bms.Logging.JournalFile) Then Return ""
         Using stream As New FileStream(bms.Logging.JournalFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             stream.Position = mark
             Return New StreamReader(stream).ReadToEnd()
