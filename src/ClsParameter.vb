@@ -1,4 +1,3 @@
-Imports System.IO
 
 ''' <summary>
 ''' The service's settings, read by Loadparameters from LORBEVIO.ini beside the program: one
@@ -25,7 +24,7 @@ Public Class ClsParameter
     Public ConnectionString_tgdata As String
 
     Public Sub Loadparameters()
-        For Each sLine As String In File.ReadAllLines(appPath & "LORBEVIO.ini")
+        For Each sLine As String In IO.File.ReadAllLines(appPath & "LORBEVIO.ini")
             Dim iPos As Integer = InStr(sLine, "=")
             If iPos > 1 And Not sLine.StartsWith(";") And Not sLine.StartsWith("#") Then
                 Dim sValue As String = Trim(Mid(sLine, iPos + 1))

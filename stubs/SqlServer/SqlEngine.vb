@@ -75,6 +75,13 @@ Public Class SqlEngine
                         Case "NO_BROWSETABLE" : options.Browse = isOn
                     End Select
                     results.Add(New StatementResult)
+                    Continue For
+                End If
+                ' SELECT @p = expression ... (in a procedure): the first value of the query is assigned to @p.
+                Dim assignment As Match = Regex.Match(statement, "^\s*SELECT\s+(@\w+)\s*=\s*(.*)$", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
+                If assignment.Success Then
+                    Dim result As StatementResult = RunStatement("SELECT " & assignment.Groups(2).Value, parameters, New SessionOptions)
+                    If result.Rows.Count > 0 Then parameters(assignment.Groups(1).Value) = result.Rows(0)(0)
                 Else
                     results.Add(RunStatement(statement, parameters, options))
                 End If
@@ -92,20 +99,7 @@ Public Class SqlEngine
         For Each parameter As String In definition.Parameters
             If Not parameters.ContainsKey(parameter) Then parameters(parameter) = DBNull.Value
         Next
-        Dim results As New List(Of StatementResult)
-        SyncLock _lock
-            For Each statement As String In SplitStatements(definition.Body)
-                ' SELECT @p = expression ...: the first value of the query is assigned to @p.
-                Dim assignment As Match = Regex.Match(statement, "^\s*SELECT\s+(@\w+)\s*=\s*(.*)$", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
-                If assignment.Success Then
-                    Dim result As StatementResult = RunStatement("SELECT " & assignment.Groups(2).Value, parameters, New SessionOptions)
-                    If result.Rows.Count > 0 Then parameters(assignment.Groups(1).Value) = result.Rows(0)(0)
-                Else
-                    results.Add(RunStatement(statement, parameters, options))
-                End If
-            Next
-        End SyncLock
-        Return results
+        Return Execute(definition.Body, parameters, options)
     End Function
 
     Private Function RunStatement(ByVal statement As String, ByVal parameters As Dictionary(Of String, Object), ByVal options As SessionOptions) As StatementResult
