@@ -82,6 +82,7 @@ Module DBHandling
                 m_log.Log("LORBEVIO: PartnerNat : " & _rs._ResultContent._partnerNat._partnerNummer & mystring & " erfolgreich", Common.Common.JournalEntryType.SuccessAudit)
             Catch ex As Exception
                 m_log.Log("LORBEVIO: PartnerNat saldierung error (sp_saldierter_partner): PNR=" & _rs._ResultContent._partnerNat._partnerNummer & ", Msg:" & Err.Description, Common.Common.JournalEntryType.ErrorMsg)
+                conn.Close()
                 bRet = False
             End Try
         Else
@@ -90,6 +91,7 @@ Module DBHandling
                 If dsData2.Tables(0).Rows.Count < 1 Then
                     With dsData2.Tables(0)
                         Zeile = .NewRow
+                        Zeile.Item("TXADZ011") = ""
                         If _rs._ResultContent._partnerNat._kundenSegment = "WEBP" Then
                             Zeile.Item("IDMSG00") = _rs._ResultContent._partnerNat._kundenSegment
                             Zeile.Item("BKPAR00") = _rs._ResultContent._partnerNat._vorname & " " & _rs._ResultContent._partnerNat._name
@@ -108,6 +110,7 @@ Module DBHandling
                         Zeile.Item("nrparad") = "00" & _rs._ResultContent._partnerNat._partnerNummer
                         ' The address slots are stored as "" rather than NULL because
                         ' partnerVersandadresse compares TXADZ011 and TXADZ012 with "" directly.
+                        ' TXADZ011 is set above, before a WEBP partner's name goes into it.
                         Zeile.Item("TXADZ012") = ""
                         Zeile.Item("TXADZ022") = ""
                         Zeile.Item("TXADZ032") = ""
@@ -115,7 +118,6 @@ Module DBHandling
                         Zeile.Item("TXADZ052") = ""
                         Zeile.Item("TXADZ062") = ""
                         Zeile.Item("TXADZ072") = ""
-                        Zeile.Item("TXADZ011") = ""
                         Zeile.Item("TXADZ021") = ""
                         Zeile.Item("TXADZ031") = ""
                         Zeile.Item("TXADZ041") = ""
@@ -414,6 +416,7 @@ Module DBHandling
                 Dim darEtMia0Data As New SqlClient.SqlDataAdapter("select * from edoka_etmia0_data where nrpar00 = @nrpar00", sConnectionString_edoka)
                 darEtMia0Data.SelectCommand.Parameters.AddWithValue("@nrpar00", _rs._ResultContent._partnerNat._partnerNummer)
                 darEtMia0Data.SelectCommand.CommandTimeout = Params.SqlTimeout
+                Dim conn As SqlClient.SqlConnection
                 Try
                     darEtMia0Data.Fill(dsDataEtMia0Data, "edoka_etmia0_data")
                     If dsDataEtMia0Data.Tables(0).Rows.Count < 1 Then
@@ -446,7 +449,6 @@ Module DBHandling
                     Else
                         '===22.10.2009 wegen Admin Angestellte
                         Dim sqlcmd As New SqlClient.SqlCommand
-                        Dim conn As SqlClient.SqlConnection
                         conn = New SqlClient.SqlConnection
                         ' An existing row is only switched back to SAREC00 2, and its other
                         ' columns are not refreshed.
@@ -464,11 +466,12 @@ Module DBHandling
                         mystring = " update"
 myweiter_etmia0_insert:
                     End If
+                    m_log.Log("LORBEVIO: PartnerNat edoka_etmia0_data: " & _rs._ResultContent._partnerNat._partnerNummer & mystring & " erfolgreich", Common.Common.JournalEntryType.SuccessAudit)
                 Catch ex As Exception
                     m_log.Log("LORBEVIO: DBHandling.partnerNat, Tabelle edoka_etmia0_data: " & ex.Message, Common.Common.JournalEntryType.ErrorMsg)
+                    If Not (conn Is Nothing) Then conn.Close()
                     bRet = False
                 End Try
-                m_log.Log("LORBEVIO: PartnerNat edoka_etmia0_data: " & _rs._ResultContent._partnerNat._partnerNummer & mystring & " erfolgreich", Common.Common.JournalEntryType.SuccessAudit)
                 'Tabelle etmia00
                 Dim dsDataEtMia0 As New DataSet
                 Dim darEtMia0 As New SqlClient.SqlDataAdapter("select * from etmia0 where nrpar00 = @nrpar00", sConnectionString_edoka)
@@ -517,6 +520,7 @@ myweiter_etmia0_insert_etmia0:
                     mystring = " delete"
                 Catch ex As Exception
                     m_log.Log("LORBEVIO: DBHandling.partnerNat, Tabelle etmia0: " & ex.Message, Common.Common.JournalEntryType.ErrorMsg)
+                    conn.Close()
                     bRet = False
                 End Try
                 m_log.Log("LORBEVIO: PartnerNat etmia0: " & _rs._ResultContent._partnerNat._partnerNummer & mystring & " erfolgreich", Common.Common.JournalEntryType.SuccessAudit)
@@ -534,11 +538,12 @@ myweiter_etmia0_insert_etmia0:
                     sqlcmd.Dispose()
                     conn.Dispose()
                     mystring = " update"
+                    m_log.Log("LORBEVIO: PartnerNat edoka_etmia0_data: " & _rs._ResultContent._partnerNat._partnerNummer & mystring & " erfolgreich", Common.Common.JournalEntryType.SuccessAudit)
                 Catch ex As Exception
                     m_log.Log("LORBEVIO: DBHandling.partnerNat, Tabelle edoka_etmia0_data: " & ex.Message, Common.Common.JournalEntryType.ErrorMsg)
+                    conn.Close()
                     bRet = False
                 End Try
-                m_log.Log("LORBEVIO: PartnerNat edoka_etmia0_data: " & _rs._ResultContent._partnerNat._partnerNummer & mystring & " erfolgreich", Common.Common.JournalEntryType.SuccessAudit)
             End If
 
             'Tabelle Kundenkartennummer
@@ -599,6 +604,7 @@ myweiter_etmia0_insert_etmia0:
                     mystring = " inaktiv oder nicht vorhanden"
                 Catch ex As Exception
                     m_log.Log("LORBEVIO: DBHandling.partnerNat, Tabelle edoka_etvip0_data: " & ex.Message, Common.Common.JournalEntryType.ErrorMsg)
+                    conn.Close()
                     bRet = False
                 End Try
             End If
@@ -654,6 +660,7 @@ myVip_insert:
                 m_log.Log("LORBEVIO: PartnerJur : " & _rs._ResultContent._partnerJur._partnerNummer & mystring & " erfolgreich", Common.Common.JournalEntryType.SuccessAudit)
             Catch ex As Exception
                 m_log.Log("LORBEVIO: PartnerJur saldierung error (sp_saldierter_partner): PNR=" & _rs._ResultContent._partnerJur._partnerNummer & ", Msg:" & Err.Description, Common.Common.JournalEntryType.ErrorMsg)
+                conn.Close()
                 bRet = False
             End Try
         Else
@@ -984,6 +991,7 @@ myVip_insert:
                     mystring = " inaktiv oder nicht vorhanden"
                 Catch ex As Exception
                     m_log.Log("LORBEVIO: DBHandling.partnerJur, Tabelle edoka_etvip0_data: " & ex.Message, Common.Common.JournalEntryType.ErrorMsg)
+                    conn.Close()
                     bRet = False
                 End Try
             End If
@@ -2129,6 +2137,7 @@ myVipJur_insert:
             conn.Dispose()
         Catch ex As Exception
             m_log.Log("LORBEVIO: Fehler in Helper_UID, PartnerNr: " & nrpar00.ToString & ", Error" & ex.Message, Common.Common.JournalEntryType.ErrorMsg)
+            conn.Close()
         End Try
 
     End Function

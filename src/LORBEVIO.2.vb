@@ -17,10 +17,13 @@ Public Class LORBEVIO
 
 #Region " Windows Form Designer generated code "
     ''' <summary>
-    ''' Created at the end of OnStart; DBImport and ReadfromMQ call insert, so it must exist before
-    ''' the first file or message is handled.
+    ''' Created in OnStart before the watcher and the timer; DBImport and ReadfromMQ call insert, so
+    ''' it must exist before the first file or message is handled.
     ''' </summary>
     Private myStopper As ErrorStopper
+    ' OnFileEvent and ReadfromMQ run on their own threads and share Stamm1 and DBHandling's
+    ' state, so only one of them reads and imports at a time.
+    Private ReadOnly ImportLock As New Object
 
 
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
@@ -87,6 +90,12 @@ Public Class LORBEVIO
             'read ini file
             Params.Loadparameters()
 
+            'set up device for error storing, before the watcher and the timer that use it
+            myStopper = New ErrorStopper
+            ' Error entries are suppressed once nb_errors failures, the current one included, fall
+            ' within nb_seconds.
+            myStopper.init(Params.nb_errors, Params.nb_seconds)
+
             'set up the file watcher for accepting xml files
             watcher.Path = Params.Watchdir
             watcher.IncludeSubdirectories = False
@@ -105,12 +114,6 @@ Public Class LORBEVIO
             Else
                 Me.tmrQueuePolling.Enabled = False
             End If
-
-            'set up device for error storing
-            myStopper = New ErrorStopper
-            ' Error entries are suppressed once nb_errors failures, the current one included, fall
-            ' within nb_seconds.
-            myStopper.init(Params.nb_errors, Params.nb_seconds)
 
         Catch ex As Exception
             ' Error.txt beside the executable records start-up failures outside the job log.
@@ -161,46 +164,48 @@ Public Class LORBEVIO
             ' Created fires as soon as the file appears, often while it is still being written.
             System.Threading.Thread.Sleep(2000) 'wait for MQB04 to end
 
-            Dim oDirXml As New DirectoryInfo(Params.Watchdir)
+            SyncLock ImportLock
+                Dim oDirXml As New DirectoryInfo(Params.Watchdir)
 
-            ' Every xml file in the folder is handled. Outside debug mode each file is deleted
-            ' whether or not it imported. An exception on any file ends this pass.
-            For Each resFileXml As FileInfo In oDirXml.GetFiles("*.xml")
+                ' Every xml file in the folder is handled. Outside debug mode each file is deleted
+                ' whether or not it imported. An exception on any file ends this pass.
+                For Each resFileXml As FileInfo In oDirXml.GetFiles("*.xml")
 
-                'read the xml file
-                oread = New StreamReader(resFileXml.FullName)
-                sXMLString = oread.ReadToEnd() 'get the string to the variable
-                oread.Close()
+                    'read the xml file
+                    oread = New StreamReader(resFileXml.FullName)
+                    sXMLString = oread.ReadToEnd() 'get the string to the variable
+                    oread.Close()
 
-                'default extension for bad execution
-                Dim resExtension As String = ".err"
+                    'default extension for bad execution
+                    Dim resExtension As String = ".err"
 
-                'default continuation for renaming
-                Dim resfile As String = Format(Now(), "yyyyMMddHHmmssffff")
+                    'default continuation for renaming
+                    Dim resfile As String = Format(Now(), "yyyyMMddHHmmssffff")
 
-                'if successful
-                If XMLtoObj(sXMLString) Then
+                    'if successful
+                    If XMLtoObj(sXMLString) Then
 
-                    'insert the record to journale and 
-                    If DBImport() Then
-                        ' Only a file that both parses and imports keeps .xml; a parse failure
-                        ' leaves the .err default.
-                        resExtension = ".xml"
-                    Else
-                        resExtension = ".err"
+                        'insert the record to journale and 
+                        If DBImport() Then
+                            ' Only a file that both parses and imports keeps .xml; a parse failure
+                            ' leaves the .err default.
+                            resExtension = ".xml"
+                        Else
+                            resExtension = ".err"
+                        End If
                     End If
-                End If
 
-                ''Close the file and Rename it with the extension.
-                If Params.DebugMode = True Then
-                    'Rename and save the processed file when in debug mode
-                    File.Move(resFileXml.FullName, Params.DebugDir & resfile & resExtension)
-                Else
-                    'delete file if not in debugging mode
-                    File.Delete(resFileXml.FullName)
-                End If
+                    ''Close the file and Rename it with the extension.
+                    If Params.DebugMode = True Then
+                        'Rename and save the processed file when in debug mode
+                        File.Move(resFileXml.FullName, Params.DebugDir & resfile & resExtension)
+                    Else
+                        'delete file if not in debugging mode
+                        File.Delete(resFileXml.FullName)
+                    End If
 
-            Next
+                Next
+            End SyncLock
 
         Catch exp As Exception
 
@@ -335,14 +340,13 @@ Public Class LORBEVIO
                         End If
 
                         'parse the content of the file
-                        If XMLtoObj(iniMessage) Then
-                            DBImport()
-                        Else
-                            ReadfromMQ = False
-                        End If
-
-                        'increment success
-                        ReadfromMQ = True
+                        SyncLock ImportLock
+                            If XMLtoObj(iniMessage) Then
+                                ReadfromMQ = DBImport()
+                            Else
+                                ReadfromMQ = False
+                            End If
+                        End SyncLock
                     Else
                         If myStopper.insert Then
                             m_log.Log("LORBEVIO: Non-text message", JournalEntryType.Errormessage)
@@ -383,6 +387,8 @@ Public Class LORBEVIO
             If CInt(Params.TimerInterval) > 0 Then
                 Me.tmrQueuePolling.Start()
             End If
+            'each poll connects anew; disconnecting also closes the queue opened on the connection
+            If Not (qMgr Is Nothing) Then qMgr.Disconnect()
         End Try
     End Function
 

@@ -81,6 +81,12 @@ Public Class LORBEVIO
             ' limiter read them.
             Call Globals.Params.Loadparameters()
 
+            ' Repeated import and queue errors are logged only while fewer than nb_errors occurred
+            ' within the last nb_seconds. Set up before the watcher and the timer, whose handlers
+            ' use it, so that a later failing start step leaves it in place.
+            myStopper = New ErrorStopper
+            myStopper.init(Globals.Params.nb_errors, Globals.Params.nb_seconds)
+
             '  ''Alle Files im Watchdir
             Watcher.Path = Globals.Params.Watchdir
             Watcher.IncludeSubdirectories = False
@@ -101,11 +107,6 @@ Public Class LORBEVIO
             Else
                 tmrQueuePolling.Enabled = False
             End If
-
-            ' Repeated import and queue errors are logged only while fewer than nb_errors occurred
-            ' within the last nb_seconds.
-            myStopper = New ErrorStopper
-            myStopper.init(Globals.Params.nb_errors, Globals.Params.nb_seconds)
 
 
         Catch ex As Exception
@@ -154,6 +155,9 @@ Public Class LORBEVIO
     Private myStopper As ErrorStopper
     ' Held by the service so that the watcher stays alive after OnStart returns.
     Private Watcher As New System.IO.FileSystemWatcher
+    ' OnFileEvent and ReadfromMQ run on their own threads and share Stamm1 and DBHandling's
+    ' state, so only one of them reads and imports at a time.
+    Private ReadOnly ImportLock As New Object
 
 #Region " Create Timer "
 
@@ -180,47 +184,49 @@ Public Class LORBEVIO
             ''Verarbeitung fortgesetzt werden kann.
             Thread.Sleep(2000)
 
-            Dim Watcher As New DirectoryInfo(Globals.Params.Watchdir)
+            SyncLock ImportLock
+                Dim Watcher As New DirectoryInfo(Globals.Params.Watchdir)
 
-            Dim xmlFile As FileInfo
+                Dim xmlFile As FileInfo
 
 
-            Dim sfiles As FileInfo() = Watcher.GetFiles("*.xml")
-            For Each xmlFile In sfiles
-                Dim stream As New StreamReader(xmlFile.FullName)
+                Dim sfiles As FileInfo() = Watcher.GetFiles("*.xml")
+                For Each xmlFile In sfiles
+                    Dim stream As New StreamReader(xmlFile.FullName)
 
-                MSXMLContent = stream.ReadToEnd()
-                stream.Close()
+                    MSXMLContent = stream.ReadToEnd()
+                    stream.Close()
 
-                Dim sXTND As String
-                Dim sName As String
-                ' Stays ".err" when parsing or the DB import fails, so such files are kept apart
-                ' from good ones in the debug folder.
-                sXTND = ".err"
+                    Dim sXTND As String
+                    Dim sName As String
+                    ' Stays ".err" when parsing or the DB import fails, so such files are kept apart
+                    ' from good ones in the debug folder.
+                    sXTND = ".err"
 
-                ''Zeitstempel/Neuer Filename
-                sName = Format(Now(), "yyyyMMddHHmmssffff")
+                    ''Zeitstempel/Neuer Filename
+                    sName = Format(Now(), "yyyyMMddHHmmssffff")
 
-                If XMLtoObj(MSXMLContent) Then
+                    If XMLtoObj(MSXMLContent) Then
 
-                    If DBImport() Then
+                        If DBImport() Then
 
-                        sXTND = ".xml"
-                    Else
-                        sXTND = ".err"
+                            sXTND = ".xml"
+                        Else
+                            sXTND = ".err"
+                        End If
+
                     End If
 
-                End If
+                    ' In both branches the file leaves Watchdir, so a later event does not import it
+                    ' again; DebugDir must end with a path separator.
+                    If Globals.Params.DebugMode Then
+                        File.Move(xmlFile.FullName, Globals.Params.DebugDir & sName & sXTND)
+                    Else
+                        File.Delete(xmlFile.FullName)
+                    End If
 
-                ' In both branches the file leaves Watchdir, so a later event does not import it
-                ' again; DebugDir must end with a path separator.
-                If Globals.Params.DebugMode Then
-                    File.Move(xmlFile.FullName, Globals.Params.DebugDir & sName & sXTND)
-                Else
-                    File.Delete(xmlFile.FullName)
-                End If
-
-            Next 'For Each xmlFile
+                Next 'For Each xmlFile
+            End SyncLock
 
 
         Catch ex As Exception
@@ -377,14 +383,15 @@ Public Class LORBEVIO
                             Call writeDebug(MQMSXMLContent)
                         End If
 
-                        If XMLtoObj(MQMSXMLContent) Then
+                        SyncLock ImportLock
+                            If XMLtoObj(MQMSXMLContent) Then
 
-                            DBImport()
-                        Else
-                            ReadfromMQ = False
-                        End If
+                                ReadfromMQ = DBImport()
+                            Else
+                                ReadfromMQ = False
+                            End If
+                        End SyncLock
 
-                        ReadfromMQ = True
                     Else
                         If myStopper.insert Then
                             Call Globals.m_log.Log("LORBEVIO: Non-text message", Common.Common.JournalEntryType.[Error])
@@ -426,6 +433,8 @@ Public Class LORBEVIO
             If CInt(Globals.Params.TimerInterval) > 0 Then
                 tmrQueuePolling.Start()
             End If
+            ' Each tick connects anew; disconnecting also closes the queue opened on the connection.
+            If Not (qMgr Is Nothing) Then qMgr.Disconnect()
         End Try
 
     End Function

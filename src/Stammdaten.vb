@@ -935,6 +935,7 @@ Public Class Stammdaten
         'Transform Titles
         _ResultContent._hauptAdresse._titelVorgestellt = Transform_title(_ResultContent._hauptAdresse._titelVorgestellt, "Vorgestellt")
         _ResultContent._hauptAdresse._titelZwischengestellt = Transform_title(_ResultContent._hauptAdresse._titelZwischengestellt, "Zwischengestellt")
+        _ResultContent._hauptAdresse._titelNachgestellt = Transform_title(_ResultContent._hauptAdresse._titelNachgestellt, "Nachgestellt")
 
         'Land
         If _ResultContent._hauptAdresse._laenderCode = "" Then
@@ -1167,10 +1168,10 @@ Public Class Stammdaten
             _ResultContent._vv._text = Left(_ResultContent._vv._text, 35)
 
             'Für EBANKINg externe Nummer auf 12 mit führende Nullen auffüllen
-            If Not InStr(_ResultContent._vv._externeNr, "EBANK.", CompareMethod.Text) Then
+            If InStr(_ResultContent._vv._externeNr, "EBANK.", CompareMethod.Text) = 0 Then
                 ' Left-pads with zeros to 12 characters. For example, "12345678" becomes
                 ' "000012345678". The 16-character cut above runs first, so a value already 12 to
-                ' 16 long is left unchanged.
+                ' 16 long is left unchanged. A number holding "EBANK." is not padded.
                 While Len(_ResultContent._vv._externeNr) < 12
                     _ResultContent._vv._externeNr = "0" & _ResultContent._vv._externeNr
                 End While

@@ -109,8 +109,9 @@ Module XMLHandling
 
     Private Function IsValid(ByVal xmlImportFile As FileInfo) As Boolean
 
+        Dim reader As XmlTextReader = Nothing
         Try
-            Dim reader As New XmlTextReader(xmlImportFile.FullName)
+            reader = New XmlTextReader(xmlImportFile.FullName)
             Dim validator As New XmlValidatingReader(reader)
             AddHandler validator.ValidationEventHandler, AddressOf ValidationCallback
             ' This must be reset before reading, because the callback only ever sets it to False.
@@ -124,7 +125,8 @@ Module XMLHandling
             reader.Close()
             Return _validationSuccess
         Catch ex As Exception
-            ' An unreadable file or malformed XML counts as invalid.
+            ' An unreadable file or malformed XML counts as invalid; the file is closed again.
+            If Not (reader Is Nothing) Then reader.Close()
             _validationSuccess = False
             Return _validationSuccess
         End Try

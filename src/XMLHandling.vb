@@ -96,8 +96,9 @@ Module XMLHandling
     End Function
 
     Private Function IsValid(ByVal xmlImportFile As System.IO.FileInfo) As Boolean
+        Dim ReadTextXML As XmlTextReader = Nothing
         Try
-            Dim ReadTextXML As New XmlTextReader(xmlImportFile.FullName)
+            ReadTextXML = New XmlTextReader(xmlImportFile.FullName)
             Dim eventReaderXML As New XmlValidatingReader(ReadTextXML)
             AddHandler eventReaderXML.ValidationEventHandler, AddressOf ValidationCallback
             ' The callback only ever clears the flag, so it must be set to True before each read.
@@ -115,7 +116,8 @@ Module XMLHandling
 
         Catch ex As Exception
             ' Any exception, such as unreadable or malformed input, counts as invalid and is not
-            ' logged.
+            ' logged. The file is closed again.
+            If Not (ReadTextXML Is Nothing) Then ReadTextXML.Close()
             _validationSuccess = False
             Return _validationSuccess
         End Try
@@ -123,7 +125,7 @@ Module XMLHandling
 
     Private Function IsValid(ByVal strData As String) As Boolean
         Try
-            Dim ReadTextXML As New XmlTextReader(strData)
+            Dim ReadTextXML As New XmlTextReader(New System.IO.StringReader(strData))
             Dim eventReaderXML As New XmlValidatingReader(ReadTextXML)
             AddHandler eventReaderXML.ValidationEventHandler, AddressOf ValidationCallback
             _validationSuccess = True

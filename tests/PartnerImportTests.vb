@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports Xunit
 
 ''' <summary>partnerNat and partnerJur through XMLHandling.Load and DBImport, read back from the database.</summary>
@@ -44,6 +45,27 @@ Public Class PartnerImportTests
         Assert.Equal(7, _program.Query("SELECT SAREC00 FROM edoka_etvip0_data WHERE nrpar00 = 5001").Rows(0)(0))
         Assert.Equal(7, _program.Query("SELECT SAREC00 FROM edoka_etmia0_data WHERE nrpar00 = 5001").Rows(0)(0))
         Assert.Equal(0, _program.Query("SELECT * FROM etmia0 WHERE nrpar00 = 5001").Rows.Count)
+
+        ' A web customer's name is its first address line.
+        Assert.True(Import.Message(PartnerNat("5006", "<kundenSegment>WEBP</kundenSegment>")))
+        Assert.Equal("Hans Müller", _program.Query("SELECT TXADZ011 FROM partner WHERE nrpar00 = 5006").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub A_failing_uid_step_gives_its_connection_back()
+        Dim helperUid As MethodInfo = GetType(Global.LORBEVIO.LORBEVIO).Assembly.GetType("LORBEVIO.DBHandling").GetMethod("Helper_UID", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim before As Integer = ProgramFixture.OpenConnectionsTo(_program.SqlPort)
+        Dim mark As Long = _program.JournalMark()
+        _program.Execute("ALTER TABLE partner_uid RENAME TO partner_uid_away")
+        Try
+            For i As Integer = 1 To 10
+                helperUid.Invoke(Nothing, New Object() {5007, "CHE-1"})
+            Next
+            Assert.Contains("Fehler in Helper_UID, PartnerNr: 5007", _program.JournalSince(mark))
+            Assert.InRange(ProgramFixture.OpenConnectionsTo(_program.SqlPort), 0, before + 1)
+        Finally
+            _program.Execute("ALTER TABLE partner_uid_away RENAME TO partner_uid")
+        End Try
     End Sub
 
     <Fact>

@@ -1,6 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
+Imports System.Net.NetworkInformation
 Imports System.Net.Sockets
 Imports System.Runtime.CompilerServices
 Imports System.Text.RegularExpressions
@@ -17,6 +18,8 @@ Public Class ProgramFixture
     Public ReadOnly WorkFolder As String = Path.Combine(Path.GetTempPath(), "lorbevio-tests-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly QueueFolder As String
     Public ReadOnly ConnectionString As String
+    Public ReadOnly SqlPort As Integer = FreePort()
+    Public ReadOnly MqPort As Integer = FreePort()
     Private ReadOnly _standIns As New List(Of Process)
 
     Public Sub New()
@@ -27,19 +30,17 @@ Public Class ProgramFixture
         Directory.CreateDirectory(QueueFolder)
         Directory.CreateDirectory(Path.Combine(WorkFolder, "watch"))
         Directory.CreateDirectory(Path.Combine(WorkFolder, "debug"))
-        Dim sqlPort As Integer = FreePort()
-        Dim mqPort As Integer = FreePort()
-        _standIns.Add(StartMono("SqlServer.exe", sqlPort & " """ & Path.Combine(WorkFolder, "edoka.db") & """ """ & Path.Combine(Folder, "edoka.sql") & """"))
-        _standIns.Add(StartMono("IBM.WMQ.exe", mqPort & " """ & Path.Combine(WorkFolder, "queues") & """"))
-        ConnectionString = "Data Source=127.0.0.1," & sqlPort & ";Initial Catalog=edoka;User ID=lorbevio;Password=lorbevio"
+        _standIns.Add(StartMono("SqlServer.exe", SqlPort & " """ & Path.Combine(WorkFolder, "edoka.db") & """ """ & Path.Combine(Folder, "edoka.sql") & """"))
+        _standIns.Add(StartMono("IBM.WMQ.exe", MqPort & " """ & Path.Combine(WorkFolder, "queues") & """"))
+        ConnectionString = "Data Source=127.0.0.1," & SqlPort & ";Initial Catalog=edoka;User ID=lorbevio;Password=lorbevio"
         Dim settings As String = File.ReadAllText(Path.Combine(Folder, "LORBEVIO.ini"))
         settings = Regex.Replace(settings, "(?m)^Watchdir=.*$", "Watchdir=" & Path.Combine(WorkFolder, "watch"))
         settings = Regex.Replace(settings, "(?m)^DebugDir=.*$", "DebugDir=" & Path.Combine(WorkFolder, "debug") & "/")
-        settings = Regex.Replace(settings, "(?m)^MQPort=.*$", "MQPort=" & mqPort)
-        settings = Regex.Replace(settings, "127\.0\.0\.1,\d+", "127.0.0.1," & sqlPort)
+        settings = Regex.Replace(settings, "(?m)^MQPort=.*$", "MQPort=" & MqPort)
+        settings = Regex.Replace(settings, "127\.0\.0\.1,\d+", "127.0.0.1," & SqlPort)
         File.WriteAllText(Path.Combine(Folder, "LORBEVIO.ini"), settings)
-        WaitForPort(sqlPort)
-        WaitForPort(mqPort)
+        WaitForPort(SqlPort)
+        WaitForPort(MqPort)
         Connect()
     End Sub
 
@@ -106,6 +107,11 @@ Public Class ProgramFixture
             stream.Position = mark
             Return New StreamReader(stream).ReadToEnd()
         End Using
+    End Function
+
+    ''' <summary>Connections of this machine to a stand-in's port that are still open.</summary>
+    Public Shared Function OpenConnectionsTo(ByVal port As Integer) As Integer
+        Return IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = port AndAlso c.State = TcpState.Established)
     End Function
 
     ''' <summary>Waits until condition holds, up to timeoutSeconds.</summary>

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>The service under mono-service, as it runs: start, queue and file imports, rejects, stop.</summary>
@@ -33,6 +34,8 @@ Public Class ServiceTests
             Assert.Equal(1, _program.Query("SELECT * FROM partner WHERE nrpar00 = 7001").Rows.Count)
             Assert.Empty(Directory.GetFiles(_program.QueueFolder))
             Assert.Contains(Directory.GetFiles(Path.Combine(_program.WorkFolder, "debug"), "*.xml"), Function(f) File.ReadAllText(f).Contains("<partnerNummer>7001<"))
+            ' Each poll gives its connection back; at most the one of a running poll is open.
+            Assert.InRange(ProgramFixture.OpenConnectionsTo(_program.MqPort), 0, 1)
 
             Dim watch As String = Path.Combine(_program.WorkFolder, "watch")
             File.WriteAllText(Path.Combine(watch, "p.xml"), Import.PartnerNat("7002"))
@@ -53,6 +56,23 @@ Public Class ServiceTests
             StopService(service)
         End Try
         Assert.Contains("LORBEVIO Stop", _program.JournalSince(mark))
+    End Sub
+
+    <Fact>
+    Public Sub Files_and_queue_messages_arriving_together_are_each_imported_whole()
+        Dim mark As Long = _program.JournalMark()
+        Dim service As Process = StartService()
+        Try
+            Assert.True(ProgramFixture.WaitFor(Function() _program.JournalSince(mark).Contains("LORBEVIO: no more messages")))
+            For i As Integer = 1 To 4
+                File.WriteAllText(Path.Combine(_program.QueueFolder, "c" & i & ".xml"), Import.PartnerNat("710" & i))
+                File.WriteAllText(Path.Combine(_program.WorkFolder, "watch", "c" & i & ".xml"), Import.PartnerNat("720" & i))
+            Next
+            Assert.True(ProgramFixture.WaitFor(Function() Regex.Matches(_program.JournalSince(mark), "DB Abgleich ENDE").Count = 8, 60))
+            Assert.Equal(8, _program.Query("SELECT * FROM edoka_EtPar0 WHERE nrpar00 BETWEEN 7101 AND 7204").Rows.Count)
+        Finally
+            StopService(service)
+        End Try
     End Sub
 
     <Fact>

@@ -77,12 +77,13 @@ Namespace IBM.WMQ
     Public Class MQQueueManager
         Friend ReadOnly Reader As StreamReader
         Friend ReadOnly Writer As StreamWriter
+        Private ReadOnly _client As TcpClient
 
         Public Sub New()
             Try
-                Dim client As New TcpClient(MQEnvironment.Hostname, MQEnvironment.Port)
-                Reader = New StreamReader(client.GetStream(), New UTF8Encoding(False))
-                Writer = New StreamWriter(client.GetStream(), New UTF8Encoding(False)) With {.AutoFlush = True, .NewLine = vbLf}
+                _client = New TcpClient(MQEnvironment.Hostname, MQEnvironment.Port)
+                Reader = New StreamReader(_client.GetStream(), New UTF8Encoding(False))
+                Writer = New StreamWriter(_client.GetStream(), New UTF8Encoding(False)) With {.AutoFlush = True, .NewLine = vbLf}
             Catch ex As SocketException
                 Throw New MQException(MQC.MQCC_FAILED, MQC.MQRC_HOST_NOT_AVAILABLE)
             End Try
@@ -92,6 +93,11 @@ Namespace IBM.WMQ
             Request("OPEN " & queueName)
             Return New MQQueue(Me)
         End Function
+
+        ''' <summary>Ends the connection; the queue manager forgets the queue opened on it.</summary>
+        Public Sub Disconnect()
+            _client.Close()
+        End Sub
 
         ''' <summary>Sends one request line; an "ERR" answer becomes an MQException.</summary>
         Friend Function Request(ByVal line As String) As String
