@@ -185,12 +185,12 @@ Public Class LORBEVIO
             Thread.Sleep(2000)
 
             SyncLock ImportLock
-                Dim Watcher As New DirectoryInfo(Globals.Params.Watchdir)
+                Dim WatchFolder As New DirectoryInfo(Globals.Params.Watchdir)
 
                 Dim xmlFile As FileInfo
 
 
-                Dim sfiles As FileInfo() = Watcher.GetFiles("*.xml")
+                Dim sfiles As FileInfo() = WatchFolder.GetFiles("*.xml")
                 For Each xmlFile In sfiles
                     Dim stream As New StreamReader(xmlFile.FullName)
 
@@ -401,7 +401,7 @@ Public Class LORBEVIO
                 Catch ex As MQException
                     ' An empty queue ends the loop normally; any other MQ error also ends it,
                     ' logged through the limiter.
-                    If ex.Reason = 2033 Then 'MQRC_NO_MSG_AVAILABLE
+                    If ex.Reason = MQC.MQRC_NO_MSG_AVAILABLE Then
                         Call Globals.m_log.Log("LORBEVIO: no more messages", Common.Common.JournalEntryType.Journal)
                         [resume] = False
                     Else
