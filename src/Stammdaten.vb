@@ -678,28 +678,28 @@ Public Class Stammdaten
         '   Land in Klartext -> Country code (SN)
         '   default 756
 
-        Dim s_Unsinn As String = "756"
-        Dim sqlcmdLORBEVIO_187 As New SqlClient.SqlCommand
-        Dim SqlDA As New SqlClient.SqlDataAdapter(sqlcmdLORBEVIO_187)
+        Dim s_land As String = "756"
+        Dim sqlcmd As New SqlClient.SqlCommand
+        Dim SqlDA As New SqlClient.SqlDataAdapter(sqlcmd)
 
-        sqlcmdLORBEVIO_187.CommandText = "dbo.sp_lorbevio_get_nationalitaet"
-        sqlcmdLORBEVIO_187.CommandType = System.Data.CommandType.StoredProcedure
-        sqlcmdLORBEVIO_187.Connection = conn_edoka.scoDBConnection
+        sqlcmd.CommandText = "dbo.sp_lorbevio_get_nationalitaet"
+        sqlcmd.CommandType = System.Data.CommandType.StoredProcedure
+        sqlcmd.Connection = conn_edoka.scoDBConnection
         ' With Size 16, ADO.NET cuts a longer input string to 16 characters before sending it.
-        sqlcmdLORBEVIO_187.Parameters.Add(New SqlClient.SqlParameter("@code", SqlDbType.VarChar, 16, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, inland))
-        sqlcmdLORBEVIO_187.Parameters.Add(New SqlClient.SqlParameter("@land", SqlDbType.VarChar, 16, ParameterDirection.Output, True, 10, 0, "", DataRowVersion.Proposed, 0))
+        sqlcmd.Parameters.Add(New SqlClient.SqlParameter("@code", SqlDbType.VarChar, 16, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, inland))
+        sqlcmd.Parameters.Add(New SqlClient.SqlParameter("@land", SqlDbType.VarChar, 16, ParameterDirection.Output, True, 10, 0, "", DataRowVersion.Proposed, 0))
 
         Try
             conn_edoka.OpenConnection()
-            sqlcmdLORBEVIO_187.ExecuteNonQuery()
-            s_Unsinn = sqlcmdLORBEVIO_187.Parameters.Item("@land").Value
-            Return s_Unsinn
+            sqlcmd.ExecuteNonQuery()
+            s_land = sqlcmd.Parameters.Item("@land").Value
+            Return s_land
         Catch e As Exception
             m_log.Log("LORBEVIO: Fehler TransformLand " & e.Message & " - Code: " & inland, Common.JournalEntryType.Error)
             Return "756"
         Finally
             conn_edoka.CloseConnection(True)
-            sqlcmdLORBEVIO_187.Dispose()
+            sqlcmd.Dispose()
             SqlDA.Dispose()
         End Try
     End Function
