@@ -127,8 +127,6 @@ Public Class TdsSession
         Dim headers As Integer = BitConverter.ToInt32(payload, 0)
         Dim sql As String = Encoding.Unicode.GetString(payload, headers, payload.Length - headers)
         Dim w As New TdsWriter
-        ' SET options inside sp_executesql or a procedure last only to the end of that call.
-        Dim scope As New SessionOptions With {.FmtOnly = _options.FmtOnly, .Browse = _options.Browse}
         Try
             Dim results As List(Of StatementResult) = _engine.Execute(sql, New Dictionary(Of String, Object), _options)
             For i As Integer = 0 To results.Count - 1
